@@ -12,6 +12,23 @@ public enum BM_TerminalResistorTypeDef
 };
 
 /// <summary>
+/// Data type held in the 4-bit type field of BM_DataHeaderTypeDef.
+/// </summary>
+public enum BM_DataTypeTypeDef
+{
+    BM_CAN_DATA = 1,
+};
+
+/// <summary>
+/// Id of the message that a TX task sends.
+/// </summary>
+[StructLayout(LayoutKind.Sequential)]
+public struct BM_TxTaskIdTypeDef
+{
+    public UInt32 id;
+};
+
+/// <summary>
 /// Field order and types must match the native library's layout; reordering or resizing any field
 /// shifts every later offset.
 /// </summary>

@@ -5,6 +5,10 @@ using System.Drawing;
 
 namespace can_analyzer_csharp
 {
+    /// <summary>
+    /// ComboBox that shows a single summary entry and opens its own checked-list popup instead of
+    /// the native drop-down list.
+    /// </summary>
     public class ComCheckBoxList : ComboBox
     {
         private ToolStripDropDown dropDown;
@@ -49,6 +53,9 @@ namespace can_analyzer_csharp
             };
         }
 
+        /// <summary>
+        /// Out-of-range indexes return false rather than throwing.
+        /// </summary>
         public bool IsItemChecked(int index)
         {
             if (index < 0 || index >= checkedState.Count) return false;

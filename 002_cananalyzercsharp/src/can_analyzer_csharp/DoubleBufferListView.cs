@@ -2,6 +2,9 @@ using System.Windows.Forms;
 
 namespace can_analyzer_csharp
 {
+    /// <summary>
+    /// ListView drawn through an off-screen buffer so frequent updates redraw without flicker.
+    /// </summary>
     public class DoubleBufferListView : ListView
     {
         public DoubleBufferListView()
