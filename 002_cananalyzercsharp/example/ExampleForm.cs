@@ -36,11 +36,11 @@ namespace can_analyzer_csharp_example
                 new BM_CanMessageTypeDef(0x18DAF110, 8, IDE: true),
                 new BM_CanMessageTypeDef(0x7FF, 9, BRS: true, FDF: true),
             };
+            var header = new BM_DataHeaderTypeDef(BM_DataTypeTypeDef.BM_CAN_DATA, 0, 0, 1);
             foreach (var message in messages)
             {
                 for (int i = 0; i < message.GetLength(); i++)
                     message.payload[i] = (byte)(0x10 + i);
-                var header = new BM_DataHeaderTypeDef(BM_DataTypeTypeDef.BM_CAN_DATA, 0, 0, 1);
                 var can = new BM_DataTypeDef(header, 0, 0, message).can;
                 frames.Items.Add(new ListViewItem(new[] {
                     can.GetID().ToString("X"), can.GetTypeString(), can.GetLength().ToString(), can.GetPyloadString() }));
