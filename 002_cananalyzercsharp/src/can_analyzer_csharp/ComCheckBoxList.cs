@@ -111,7 +111,7 @@ namespace can_analyzer_csharp
                 Math.Max(1, (maxHeight - padding) / list.ItemHeight)
             ) * list.ItemHeight + padding;
             list.Height = maxHeight;
-            // 2) Add “Select All” first, then all your items
+            // Select All first, then the entries.
             list.Items.Add(SelectAllLabel, AllItemsChecked());
             for (int i = 0; i < itemTexts.Count; i++)
                 list.Items.Add(itemTexts[i], checkedState[i]);
@@ -127,7 +127,6 @@ namespace can_analyzer_csharp
                     bool newCheck = (e.NewValue == CheckState.Checked);
                     // ItemClick is raised only for entries whose state actually changes.
                     var handler = ItemClick;
-                    // 1) Update your own flags
                     for (int i = 0; i < checkedState.Count; i++) {
                         if (checkedState[i] != newCheck) {
                             checkedState[i]        = newCheck;
@@ -135,7 +134,7 @@ namespace can_analyzer_csharp
                               handler(this, new ItemCheckEventArgs(i, newCheck ? CheckState.Checked : CheckState.Unchecked, newCheck ? CheckState.Unchecked : CheckState.Checked));
                         }
                     }
-                    // 2) After this event finishes, sync the view
+                    // After this event finishes, sync the view
                     list.BeginInvoke((Action)(() =>
                     {
                         // The popup may have closed and been disposed before this posted call
@@ -178,7 +177,6 @@ namespace can_analyzer_csharp
                 }
             };
 
-            // 2) Wrap in a host
             var host = new ToolStripControlHost(list) {
                 Margin = new Padding(0),
                 Padding = new Padding(0),
@@ -211,18 +209,15 @@ namespace can_analyzer_csharp
             dropDown.Show(dropPos);
         }
 
-        // 8) Cleanup on close
         private void OnDropDownClosed(object sender, EventArgs e)
         {
-            // 1) reset the combo to show your summary
             UpdateSummary();
 
-            // 2) snapshot and null-out the old popup
             var old = dropDown;
             // Cleared here so the next opening does not dispose this popup a second time.
             dropDown = null;
 
-            // 3) after this event finishes, unhook & dispose the old one
+            // After this event finishes, unhook and dispose the old popup.
             this.BeginInvoke((Action)(() =>
             {
                 if (old != null)
@@ -230,11 +225,9 @@ namespace can_analyzer_csharp
                     old.Closed -= OnDropDownClosed;
                     old.Dispose();
                 }
-                return;
             }));
         }
 
-        // 9) Summary logic in combo
         private void UpdateSummary()
         {
             string text;
