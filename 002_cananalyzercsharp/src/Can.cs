@@ -20,7 +20,7 @@ public struct BM_DataTailTypeDef
     public ulong GetUtcTimestamp()
     {
         // utctsh is the high word; utctsh 1 and utctsl 5 give 0x100000005.
-        return ((ulong)utctsh << 32) | (ulong)utctsl;
+        return ((ulong)utctsh << 32) | utctsl;
     }
 }
 
@@ -87,7 +87,7 @@ public struct BM_CanMessageTypeDef
     /// <returns>Extended Identifyer - True, Standart Identifyer - False</returns>
     public bool IsIDE()
     {
-        return (ctrl & (1 << 4)) != 0 ? true : false;
+        return (ctrl & (1 << 4)) != 0;
     }
 
     /// <summary>
@@ -96,7 +96,7 @@ public struct BM_CanMessageTypeDef
     /// <returns>Remote Transmit Request - True, Normal data message - False</returns>
     public bool IsRTR()
     {
-        return (ctrl & (1 << 5)) != 0 ? true : false;
+        return (ctrl & (1 << 5)) != 0;
     }
 
     /// <summary>
@@ -105,7 +105,7 @@ public struct BM_CanMessageTypeDef
     /// <returns>Bit rate switching used - True, Bit rate switching not used - False</returns>
     public bool IsBRS()
     {
-        return (ctrl & (1 << 6)) != 0 ? true : false;
+        return (ctrl & (1 << 6)) != 0;
     }
 
     /// <summary>
@@ -114,7 +114,7 @@ public struct BM_CanMessageTypeDef
     /// <returns>CAN FD Frame - True, CAN Frame - False</returns>
     public bool IsFDF()
     {
-        return (ctrl & (1 << 7)) != 0 ? true : false;
+        return (ctrl & (1 << 7)) != 0;
     }
 
     /// <summary>
@@ -123,7 +123,7 @@ public struct BM_CanMessageTypeDef
     /// <returns>Error state indicator is set - True, Error state indicator is not set - False</returns>
     public bool IsESI()
     {
-        return (ctrl & (1 << 8)) != 0 ? true : false;
+        return (ctrl & (1 << 8)) != 0;
     }
 
     /// <summary>
@@ -244,27 +244,27 @@ public struct BM_LinMessageCtrlTypeDef
     }
     public bool TRANSMIT
     {
-        get { return (bool)(((AllBits >> 4) & 1) == 1); }
+        get { return ((AllBits >> 4) & 1) == 1; }
         set { AllBits = (AllBits & ~(UInt32)(1 << 4)) | (UInt32)(value ? (1 << 4) : 0); }
     }
     public bool WAKEUP
     {
-        get { return (bool)(((AllBits >> 5) & 1) == 1); }
+        get { return ((AllBits >> 5) & 1) == 1; }
         set { AllBits = (AllBits & ~(UInt32)(1 << 5)) | (UInt32)(value ? (1 << 5) : 0); }
     }
     public bool SLEEP
     {
-        get { return (bool)(((AllBits >> 6) & 1) == 1); }
+        get { return ((AllBits >> 6) & 1) == 1; }
         set { AllBits = (AllBits & ~(UInt32)(1 << 6)) | (UInt32)(value ? (1 << 6) : 0); }
     }
     public bool ENHANCED_CHECKSUM
     {
-        get { return (bool)(((AllBits >> 7) & 1) == 1); }
+        get { return ((AllBits >> 7) & 1) == 1; }
         set { AllBits = (AllBits & ~(UInt32)(1 << 7)) | (UInt32)(value ? (1 << 7) : 0); }
     }
     public bool USER_CHECKSUM
     {
-        get { return (bool)(((AllBits >> 8) & 1) == 1); }
+        get { return ((AllBits >> 8) & 1) == 1; }
         set { AllBits = (AllBits & ~(UInt32)(1 << 8)) | (UInt32)(value ? (1 << 8) : 0); }
     }
     public byte SEQ
@@ -276,7 +276,7 @@ public struct BM_LinMessageCtrlTypeDef
     }
     public bool ISTXTASK
     {
-        get { return (bool)(((AllBits >> 16) & 1) == 1); }
+        get { return ((AllBits >> 16) & 1) == 1; }
         set { AllBits = (AllBits & ~(UInt32)(1 << 16)) | (UInt32)(value ? (1 << 16) : 0); }
     }
     public byte ERRORS
@@ -286,7 +286,7 @@ public struct BM_LinMessageCtrlTypeDef
     }
     public bool ID_PARITY
     {
-        get { return (bool)(((AllBits >> 23) & 1) == 1); }
+        get { return ((AllBits >> 23) & 1) == 1; }
         set { AllBits = (AllBits & ~(UInt32)(1 << 23)) | (UInt32)(value ? (1 << 23) : 0); }
     }
     public byte CHECKSUM
@@ -369,7 +369,7 @@ public struct BM_DataHeaderTypeDef
     {
         // Four 4-bit fields: type in bits 0-3, flags in 4-7, destination channel in 8-11, source
         // channel in 12-15. Type 1, flags 1, dchn 2, schn 3 give 0x3211.
-        value = (UInt16)((UInt16)(int)type & 0xF | (flags & 0xF) << 4 | (dchn & 0xF) << 8 | (schn & 0xF) << 12);
+        value = (UInt16)((int)type & 0xF | (flags & 0xF) << 4 | (dchn & 0xF) << 8 | (schn & 0xF) << 12);
     }
 
     public BM_DataTypeTypeDef GetDataType()
@@ -396,7 +396,7 @@ public struct BM_DataHeaderTypeDef
     {
         // The ack marker is bit 3 of the type nibble, so once it is set GetDataType returns the
         // type plus 8.
-        return ((value & 0xF) & 8) == 0 ? false : true;
+        return (value & 8) != 0;
     }
 
     public void SetAckData()
