@@ -145,11 +145,11 @@ Public Class ComCheckBoxList
         listBox.CreateControl()
         ' Frame thickness is measured after the handle exists, so ClientSize holds the real client
         ' area.
-        Dim offsetHight = listBox.Height - listBox.ClientSize.Height
+        Dim frameHeight = listBox.Height - listBox.ClientSize.Height
         ' Rows are the entries plus the select-all row, capped by what fits in 260 pixels, with at
         ' least one. With a 2 pixel frame, 16 pixel rows and 5 entries: min(6, 258 \ 16 = 16) = 6
         ' rows, so 6 * 16 + 2 = 98.
-        panelHeight = Math.Min(itemTexts.Count + 1, Math.Max(1, (panelHeight - offsetHight) \ listBox.ItemHeight)) * listBox.ItemHeight + offsetHight
+        panelHeight = Math.Min(itemTexts.Count + 1, Math.Max(1, (panelHeight - frameHeight) \ listBox.ItemHeight)) * listBox.ItemHeight + frameHeight
         listBox.Height = panelHeight
 
         ' Row 0 is select-all, so list row n maps to entry n - 1.
@@ -244,15 +244,15 @@ Public Class ComCheckBoxList
         ' Focus moves to the list once shown, so the keyboard acts on it straight away.
         AddHandler popup.Opened, Sub(sender, e) listBox.Focus()
 
-        Dim location As Point = PointToScreen(New Point(0, Me.Height))
-        Dim location2 As Point = PointToScreen(New Point(0, 0))
-        location2.Y = location2.Y - panelHeight
-        Dim targetScreen = Screen.FromPoint(location)
-        Dim bottom As Integer = location.Y + panelHeight
+        Dim belowLocation As Point = PointToScreen(New Point(0, Me.Height))
+        Dim aboveLocation As Point = PointToScreen(New Point(0, 0))
+        aboveLocation.Y = aboveLocation.Y - panelHeight
+        Dim targetScreen = Screen.FromPoint(belowLocation)
+        Dim bottom As Integer = belowLocation.Y + panelHeight
         ' Opens below the box, or above it when the lower edge would pass the screen's working
         ' area.
-        Dim l As Point = If(bottom > targetScreen.WorkingArea.Bottom, location2, location)
-        popup.Show(l)
+        Dim popupLocation As Point = If(bottom > targetScreen.WorkingArea.Bottom, aboveLocation, belowLocation)
+        popup.Show(popupLocation)
     End Sub
 
     Private Sub HandlePopupClosed(sender As Object, e As EventArgs)

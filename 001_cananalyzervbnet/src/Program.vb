@@ -1,5 +1,4 @@
-Imports _
-    System.Windows.Forms
+Imports System.Windows.Forms
 
 Module Program
     <STAThread>
